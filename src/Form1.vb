@@ -22,11 +22,9 @@ Public Class Form1
         If resultado <> Windows.Forms.DialogResult.OK OrElse arquivo = vbNullString Then
             MessageBox.Show("Arquivo Invalido", "Abrir Arquivo", MessageBoxButtons.OK)
         Else
-            ' The database name is fixed as "Northwind"; the chosen file only decides whether
-            ' loading runs. The table-node check in tvwDados_AfterSelect compares against this
-            ' same value.
-            nomeArquivo = "Northwind"
-            ' Replace is case-sensitive, so a lowercase ".mdf" would stay.
+            ' The database is named after the chosen file, without its extension in any case. The
+            ' table-node check in tvwDados_AfterSelect compares against this same value.
+            nomeArquivo = System.IO.Path.GetFileNameWithoutExtension(arquivo)
             popularTreeView(nomeArquivo.Replace(".MDF", ""))
             btnRetrair.Enabled = True
             btnExpandir.Enabled = True
@@ -130,7 +128,7 @@ Public Class Form1
         If Not e.Node.Parent Is Nothing Then
             If e.Node.Parent.GetType() Is GetType(TreeNode) Then
                 ' A table node's parent is the root, whose text is nomeArquivo, so tables show
-                ' "Northwind.Table" and columns show only their own name. The root has no parent
+                ' "Database.Table" and columns show only their own name. The root has no parent
                 ' and shows nothing.
                 If e.Node.Parent.Text = nomeArquivo Then
                     MessageBox.Show(e.Node.Parent.Text & "." & treeNo)
