@@ -85,7 +85,7 @@ Public Module SqlExpress
                 End If
                 Enviar(fluxo, saida.ToArray())
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
         Finally
             If banco IsNot Nothing Then banco.Dispose()
             cliente.Close()
