@@ -29,10 +29,11 @@ Public Class Form1Tests
                 Dim dialogo As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal)
                 If dialogo Is Nothing Then Return
                 Dim controles As New List(Of Control) From {dialogo}
-                For i As Integer = 0 To Integer.MaxValue
-                    If i = controles.Count Then Exit For
+                Dim i As Integer = 0
+                While i < controles.Count
                     controles.AddRange(controles(i).Controls.Cast(Of Control)())
-                Next
+                    i += 1
+                End While
                 Dim texto = dialogo.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
                 If texto Is Nothing Then
                     controles.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = arquivo
