@@ -19,8 +19,8 @@ Public Module SqlExpress
         Thread.Sleep(Timeout.Infinite)
     End Sub
 
-    ' Starts the browser and the TDS listener on background threads; returns the TDS port.
-    Public Function Iniciar(ByVal pasta As String) As Integer
+    ' Starts the browser and the TDS listener on background threads.
+    Public Sub Iniciar(ByVal pasta As String)
         pastaDados = pasta
         Dim tcp As New TcpListener(IPAddress.Loopback, 0)
         tcp.Start()
@@ -43,8 +43,7 @@ Public Module SqlExpress
                                EmSegundoPlano(Sub() Atender(cliente))
                            Loop
                        End Sub)
-        Return porta
-    End Function
+    End Sub
 
     Private Sub EmSegundoPlano(ByVal acao As ThreadStart)
         Dim t As New Thread(acao)
