@@ -44,9 +44,7 @@ Public Class Form1
         Dim tvnDBRoot As TreeNode = Nothing
         Dim tvnDBTable As TreeNode = Nothing
         Dim tvnDBColumn As TreeNode = Nothing
-        Dim strBaseName As String = String.Empty
         Dim strTableName As String = String.Empty
-        Dim strArquivo As String = DBSQLServer
 
         Try
             cnDBSQLServer = New SqlConnection(strConexao)
@@ -59,7 +57,7 @@ Public Class Form1
             tvwDados.Nodes.Clear()
 
             ' Cria o nó root com o nome do Arquivo
-            tvnDBRoot = tvwDados.Nodes.Add("Root", strArquivo, 0, 0)
+            tvnDBRoot = tvwDados.Nodes.Add("Root", DBSQLServer, 0, 0)
 
             ' Percorre as tabelas e retorna o nome da tabela e do campo.
             ' Cria a estrutura de nós do treeview.
