@@ -61,7 +61,7 @@ Public Class Form1
 
             ' Percorre as tabelas e retorna o nome da tabela e do campo.
             ' Cria a estrutura de nós do treeview.
-            Dim x As Integer = 0
+            Dim intTabelas As Integer = 0
             For Each row As DataRow In dstDBSQLServer.Tables("Dados_Sistema").Rows
                 ' The query orders rows by TABLE_NAME, so a table's columns arrive together and a
                 ' new table node is made only when the name changes. For example, rows
@@ -71,11 +71,11 @@ Public Class Form1
                     ' Image indices 0, 1 and 2 pick the root, table and column images in Imgl.
                     tvnDBTable = tvnDBRoot.Nodes.Add("Table", row(0).ToString(), 1, 1)
                     strTableName = row(0).ToString
-                    x = x + 1
+                    intTabelas = intTabelas + 1
                 End If
                 tvnDBColumn = tvnDBTable.Nodes.Add("Column", row(1).ToString(), 2, 2)
             Next
-            lblTabelas.Text = x.ToString & " Tabelas no arquivo"
+            lblTabelas.Text = intTabelas.ToString & " Tabelas no arquivo"
             tvwDados.Nodes.Item(0).EnsureVisible()
         Catch ex As Exception
             MessageBox.Show("Erro ao realizar a operação com o arquivo : " & ex.Message)
